@@ -1,0 +1,45 @@
+Imports System.Drawing
+
+Public Class ForestSpiritNPC
+    Public Property Bounds As RectangleF
+    Public Property Speed As Single = 30F
+
+    Private direction As PointF
+    ''' <summary>
+    ''' Reset by the constructor's PickNewDirection, so the first Update starts with a direction
+    ''' already chosen.
+    ''' </summary>
+    Private changeDirTime As DateTime = DateTime.Now
+
+    Public Sub New()
+        PickNewDirection()
+    End Sub
+
+    Public Sub Update(delta As Single, clientSize As Size)
+        If DateTime.Now >= changeDirTime Then
+            PickNewDirection()
+        End If
+        Dim newX = Bounds.X + direction.X * Speed * delta
+        Dim newY = Bounds.Y + direction.Y * Speed * delta
+        Bounds = New RectangleF(newX, newY, Bounds.Width, Bounds.Height)
+
+        ' Bounces by flipping one component. Position is not clamped, so it may stay outside for a
+        ' frame.
+        If Bounds.X < 0 OrElse Bounds.Right > clientSize.Width Then direction.X *= -1
+        If Bounds.Y < 0 OrElse Bounds.Bottom > clientSize.Height Then direction.Y *= -1
+    End Sub
+
+    Private Sub PickNewDirection()
+        ' Two components in [-1, 1) scaled to unit length. If both are zero, direction stays zero.
+        Dim angle = CSng((Form1.rand.NextDouble() * 2 - 1))
+        Dim other = CSng((Form1.rand.NextDouble() * 2 - 1))
+        Dim mag = Math.Sqrt(angle * angle + other * other)
+        If mag > 0 Then
+            angle /= CSng(mag)
+            other /= CSng(mag)
+        End If
+        direction = New PointF(angle, other)
+        ' Uses wall-clock time rather than delta; the next change comes 1 to 4 seconds later.
+        changeDirTime = DateTime.Now.AddSeconds(Form1.rand.NextDouble() * 3 + 1)
+    End Sub
+End Class
