@@ -118,6 +118,7 @@ Public Class Form1
                                      "Space to pause." & Environment.NewLine &
                                      "Have fun!"
         MessageBox.Show(instructionsText, "Instructions", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        lastTick = DateTime.Now
         gameTimer.Start()
         fpsTimer.Start()
     End Sub
@@ -170,6 +171,7 @@ Public Class Form1
     End Sub
     Private Sub OnGameTick(sender As Object, e As EventArgs)
         If paused Then
+            lastTick = DateTime.Now
             Invalidate()
             Exit Sub
         End If
@@ -377,6 +379,7 @@ Public Class Form1
             SpawnSpeedBoost(1)
             SpawnTimeFreeze(1)
             SpawnMagnetAura(1)
+            ghostPickups.Add(RandomRect(22, 22))
             SpawnMovingPlatforms(1)
             SpawnWindZones(1)
             SpawnFogZones(1)
@@ -464,6 +467,7 @@ Public Class Form1
             DrawDialogueScreen(g)
         End If
         If fogAlpha > 0 Then
+            fogBrush.Color = Color.FromArgb(fogAlpha, ambientTint)
             g.FillRectangle(fogBrush, Me.ClientRectangle)
         End If
         If achievementNoSlow5LevelsUnlocked Then
