@@ -67,6 +67,10 @@ Friend Class GameHarness
         Return Field(Of Collections.IList)(name).Count
     End Function
 
+    Public Sub Place(name As String, item As Object)
+        Field(Of Collections.IList)(name).Add(item)
+    End Sub
+
     ''' <summary>Empties the named lists, so that only what a test places stands on the field.</summary>
     Public Sub Clear(ParamArray names() As String)
         For Each name In names
