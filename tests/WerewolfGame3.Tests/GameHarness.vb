@@ -13,20 +13,21 @@ Friend Class GameHarness
 
     Public Shared Sub Run(body As Action(Of GameHarness), Optional live As Boolean = False)
         Dim failure As Exception = Nothing
-        Dim ui As New Threading.Thread(Sub()
-                                 Try
-                                     Dim h As New GameHarness()
-                                     If Not live Then h.Field(Of Timer)("gameTimer").Stop()
-                                     Try
-                                         body(h)
-                                     Finally
-                                         h.Form.Close()
-                                         h.Form.Dispose()
-                                     End Try
-                                 Catch ex As Exception
-                                     failure = ex
-                                 End Try
-                             End Sub)
+        Dim ui As New Threading.Thread(
+            Sub()
+                Try
+                    Dim h As New GameHarness()
+                    If Not live Then h.Field(Of Timer)("gameTimer").Stop()
+                    Try
+                        body(h)
+                    Finally
+                        h.Form.Close()
+                        h.Form.Dispose()
+                    End Try
+                Catch ex As Exception
+                    failure = ex
+                End Try
+            End Sub)
         ui.SetApartmentState(Threading.ApartmentState.STA)
         ui.Start()
         ui.Join()
