@@ -23,10 +23,10 @@ Public Class ForestSpiritNPC
         Dim newY = Bounds.Y + direction.Y * Speed * delta
         Bounds = New RectangleF(newX, newY, Bounds.Width, Bounds.Height)
 
-        ' Bounces by flipping one component. Position is not clamped, so it may stay outside for a
-        ' frame.
-        If Bounds.X < 0 OrElse Bounds.Right > clientSize.Width Then direction.X *= -1
-        If Bounds.Y < 0 OrElse Bounds.Bottom > clientSize.Height Then direction.Y *= -1
+        ' Bounces by flipping a component that points outward. Position is not clamped, so a sprite
+        ' outside heads back in over the next frames.
+        If (Bounds.X < 0 AndAlso direction.X < 0) OrElse (Bounds.Right > clientSize.Width AndAlso direction.X > 0) Then direction.X *= -1
+        If (Bounds.Y < 0 AndAlso direction.Y < 0) OrElse (Bounds.Bottom > clientSize.Height AndAlso direction.Y > 0) Then direction.Y *= -1
     End Sub
 
     Private Sub PickNewDirection()

@@ -22,8 +22,10 @@ Public Class MovingPlatform
 
         Dim normX = diff.X / CSng(distance)
         Dim normY = diff.Y / CSng(distance)
-        Dim deltaX = normX * Speed * delta
-        Dim deltaY = normY * Speed * delta
+        ' A step never passes the target, so the platform arrives there whatever the frame time.
+        Dim stepLength = Math.Min(Speed * delta, CSng(distance))
+        Dim deltaX = normX * stepLength
+        Dim deltaY = normY * stepLength
         Bounds = New RectangleF(Bounds.X + deltaX, Bounds.Y + deltaY, Bounds.Width, Bounds.Height)
         Return New PointF(deltaX, deltaY)
     End Function

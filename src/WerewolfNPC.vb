@@ -23,8 +23,10 @@ Public Class WerewolfNPC
         End If
         Dim nx = dx / CSng(dist)
         Dim ny = dy / CSng(dist)
-        Dim newX = Bounds.X + nx * Speed * delta
-        Dim newY = Bounds.Y + ny * Speed * delta
+        ' A step never passes the point, so the wolf arrives there whatever the frame time.
+        Dim stepLength = Math.Min(Speed * delta, CSng(dist))
+        Dim newX = Bounds.X + nx * stepLength
+        Dim newY = Bounds.Y + ny * stepLength
         Bounds = New RectangleF(newX, newY, Bounds.Width, Bounds.Height)
         ' Clamps the top-left corner into the client area. A rectangle wider than the area still
         ' ends at a negative X.

@@ -8,7 +8,9 @@ Public Class RuleTests
         wolf.Update(1, area)
         Assert.Equal(1, wolf.CurrentIndex)
         Assert.Equal(0F, wolf.Bounds.X)
-        wolf.Bounds = New RectangleF(100, 0, 40, 40)
+        wolf.Bounds = New RectangleF(95, 0, 40, 40)
+        wolf.Update(1, area)
+        Assert.Equal(100.0F, wolf.Bounds.X)
         wolf.Update(1, area)
         Assert.Equal(0, wolf.CurrentIndex)
         wolf.CurrentIndex = 5
@@ -23,7 +25,8 @@ Public Class RuleTests
 
     <Fact>
     Public Sub APlatformHeadsBackAtItsEndWithNoMoveOnThatFrame()
-        Dim platform As New MovingPlatform With {.Bounds = New RectangleF(100, 0, 50, 10), .StartPoint = New PointF(0, 0), .EndPoint = New PointF(100, 0), .Speed = 10}
+        Dim platform As New MovingPlatform With {.Bounds = New RectangleF(95, 0, 50, 10), .StartPoint = New PointF(0, 0), .EndPoint = New PointF(100, 0), .Speed = 10}
+        Assert.Equal(New PointF(5, 0), platform.Update(1))
         Assert.Equal(PointF.Empty, platform.Update(1))
         Assert.Equal(-1, platform.Direction)
         Assert.Equal(New PointF(-10, 0), platform.Update(1))
@@ -34,6 +37,10 @@ Public Class RuleTests
         Dim spirit As New ForestSpiritNPC With {.Bounds = New RectangleF(1, 79, 20, 20), .Speed = 10}
         Dim direction = GetType(ForestSpiritNPC).GetField("direction", BindingFlags.Instance Or BindingFlags.NonPublic)
         direction.SetValue(spirit, New PointF(-0.6F, 0.8F))
+        spirit.Update(1, New Size(100, 100))
+        Assert.Equal(New PointF(0.6F, -0.8F), direction.GetValue(spirit))
+        ' Still outside but heading back in: the direction holds.
+        spirit.Bounds = New RectangleF(-50, 40, 20, 20)
         spirit.Update(1, New Size(100, 100))
         Assert.Equal(New PointF(0.6F, -0.8F), direction.GetValue(spirit))
     End Sub
