@@ -330,7 +330,7 @@ Public Class Form1
                     Dim dx = Math.Max(0.0F, Math.Min(player.Right, w.Bounds.Right) - Math.Max(player.Left, w.Bounds.Left))
                     Dim dy = Math.Max(0.0F, Math.Min(player.Bottom, w.Bounds.Bottom) - Math.Max(player.Top, w.Bounds.Top))
                     If dx > 0 And dy > 0 Then
-                        If dx > dy Then
+                        If dx < dy Then
                             If player.X < w.Bounds.X Then player.X -= dx Else player.X += dx
                         Else
                             If player.Y < w.Bounds.Y Then player.Y -= dy Else player.Y += dy
@@ -471,7 +471,7 @@ Public Class Form1
             g.FillRectangle(fogBrush, Me.ClientRectangle)
         End If
         If achievementNoSlow5LevelsUnlocked Then
-            g.DrawString("Achievements / Milestones: Completed 5 Levels Without Being Slowed 🏆", uiFont, Brushes.Gold, 8, 48)
+            g.DrawString("Achievements / Milestones: Completed 5 Levels Without Being Slowed 🏆", uiFont, Brushes.Gold, 8, 68)
         End If
     End Sub
     Private Sub DrawPlayer(g As Graphics, r As RectangleF)
@@ -630,7 +630,7 @@ Public Class Form1
     Private Sub SpawnMovingPlatforms(count As Integer)
         For i = 1 To count
             Dim pb = RandomRect(100, 18)
-            Dim pe = New PointF(Math.Min(ClientSize.Width - pb.Width, pb.X + rand.Next(-200, 200)), Math.Min(ClientSize.Height - pb.Height, pb.Y + rand.Next(-120, 120)))
+            Dim pe = New PointF(Math.Max(0, Math.Min(ClientSize.Width - pb.Width, pb.X + rand.Next(-200, 200))), Math.Max(0, Math.Min(ClientSize.Height - pb.Height, pb.Y + rand.Next(-120, 120))))
             Dim platform As MovingPlatform = New MovingPlatform With {.Bounds = pb, .StartPoint = New PointF(pb.X, pb.Y), .EndPoint = pe, .Speed = rand.Next(50, 120)}
             movingPlatforms.Add(platform)
         Next
