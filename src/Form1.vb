@@ -131,7 +131,7 @@ Public Class Form1
     End Sub
     Private Sub SpawnFragments(count As Integer)
         For i = 1 To count
-            moonFragments.Add(RandomRect(18, 18))
+            moonFragments.Add(RandomRect(fragmentSize, fragmentSize))
         Next
     End Sub
     Private Sub SpawnTraps(count As Integer)
@@ -147,7 +147,7 @@ Public Class Form1
                 Case Else
                     behavior = TrapBehavior.Teleporting
             End Select
-            shadowTraps.Add(New ShadowTrap() With {.Bounds = RandomRect(28, 28), .Behavior = behavior})
+            shadowTraps.Add(New ShadowTrap() With {.Bounds = RandomRect(trapSize, trapSize), .Behavior = behavior})
         Next
     End Sub
     Private Sub CreateWerewolves(count As Integer)
@@ -276,14 +276,14 @@ Public Class Form1
                 score += 1
                 totalFragmentsCollected += 1
                 If Not achievement50FragmentsUnlocked AndAlso totalFragmentsCollected >= 50 Then achievement50FragmentsUnlocked = True
-                If rand.NextDouble() < 0.8 Then moonFragments.Add(RandomRect(18, 18))
+                If rand.NextDouble() < 0.8 Then moonFragments.Add(RandomRect(fragmentSize, fragmentSize))
             End If
         Next
         For i = speedBoosts.Count - 1 To 0 Step -1
             If player.IntersectsWith(speedBoosts(i)) Then
                 speedBoosts.RemoveAt(i)
                 boostUntil = now.AddSeconds(4)
-                If rand.NextDouble() < 0.6 Then speedBoosts.Add(RandomRect(20, 20))
+                If rand.NextDouble() < 0.6 Then speedBoosts.Add(RandomRect(boostSize, boostSize))
             End If
         Next
         Dim touchingTrap As Boolean = False
@@ -343,22 +343,22 @@ Public Class Form1
         For i = timeFreezes.Count - 1 To 0 Step -1
             If player.IntersectsWith(timeFreezes(i)) Then
                 timeFreezes.RemoveAt(i)
-                freezeUntil = now.AddSeconds(3)
-                If rand.NextDouble() < 0.5 Then timeFreezes.Add(RandomRect(22, 22))
+                freezeUntil = now.AddSeconds(freezeDuration)
+                If rand.NextDouble() < 0.5 Then timeFreezes.Add(RandomRect(freezeSize, freezeSize))
             End If
         Next
         For i = magnetPickups.Count - 1 To 0 Step -1
             If player.IntersectsWith(magnetPickups(i)) Then
                 magnetPickups.RemoveAt(i)
-                magnetUntil = now.AddSeconds(5)
-                If rand.NextDouble() < 0.6 Then magnetPickups.Add(RandomRect(22, 22))
+                magnetUntil = now.AddSeconds(magnetDuration)
+                If rand.NextDouble() < 0.6 Then magnetPickups.Add(RandomRect(magnetSize, magnetSize))
             End If
         Next
         For i = ghostPickups.Count - 1 To 0 Step -1
             If player.IntersectsWith(ghostPickups(i)) Then
                 ghostPickups.RemoveAt(i)
-                ghostUntil = now.AddSeconds(4)
-                If rand.NextDouble() < 0.6 Then ghostPickups.Add(RandomRect(22, 22))
+                ghostUntil = now.AddSeconds(ghostDuration)
+                If rand.NextDouble() < 0.6 Then ghostPickups.Add(RandomRect(ghostSize, ghostSize))
             End If
         Next
         If score >= targetScore Then
@@ -379,7 +379,7 @@ Public Class Form1
             SpawnSpeedBoost(1)
             SpawnTimeFreeze(1)
             SpawnMagnetAura(1)
-            ghostPickups.Add(RandomRect(22, 22))
+            ghostPickups.Add(RandomRect(ghostSize, ghostSize))
             SpawnMovingPlatforms(1)
             SpawnWindZones(1)
             SpawnFogZones(1)
@@ -417,7 +417,7 @@ Public Class Form1
         If now < magnetUntil Then
             For i = 0 To 2
                 Using p As New Pen(Color.FromArgb(40 - i * 10, 190, 140, 255), 4 + i * 3)
-                    g.DrawEllipse(p, player.X + player.Width / 2.0F - magnetRadius, player.Y + player.Height / 2.0F - magnetRadius, 140, 140)
+                    g.DrawEllipse(p, player.X + player.Width / 2.0F - magnetRadius, player.Y + player.Height / 2.0F - magnetRadius, magnetRadius * 2, magnetRadius * 2)
                 End Using
             Next
         End If
@@ -480,7 +480,7 @@ Public Class Form1
         Dim alpha As Integer = If(ghost, ghostBaseAlpha, 255)
         Dim pulse As Single = 0.0F
         If ghost Then
-            pulse = CSng((Math.Sin(Environment.TickCount / 1000.0 * 6.0) + 1.0) / 2.0)
+            pulse = CSng((Math.Sin(Environment.TickCount / 1000.0 * ghostPulseSpeed) + 1.0) / 2.0)
         End If
         Dim bodyColor As Color = If(now < slowUntil, Color.OrangeRed, Color.CornflowerBlue)
         If playerBlurAmount > 0.01F Then
@@ -574,7 +574,7 @@ Public Class Form1
     End Sub
     Private Sub SpawnSpeedBoost(count As Integer)
         For i = 1 To count
-            speedBoosts.Add(RandomRect(20, 20))
+            speedBoosts.Add(RandomRect(boostSize, boostSize))
         Next
     End Sub
     Private Sub DrawSpeedBoost(g As Graphics, b As RectangleF)
@@ -584,7 +584,7 @@ Public Class Form1
     End Sub
     Private Sub SpawnTimeFreeze(count As Integer)
         For i = 1 To count
-            timeFreezes.Add(RandomRect(22, 22))
+            timeFreezes.Add(RandomRect(freezeSize, freezeSize))
         Next
     End Sub
     Private Sub DrawTimeFreeze(g As Graphics, r As RectangleF)
@@ -614,7 +614,7 @@ Public Class Form1
     End Sub
     Private Sub SpawnMagnetAura(count As Integer)
         For i = 1 To count
-            magnetPickups.Add(RandomRect(22, 22))
+            magnetPickups.Add(RandomRect(magnetSize, magnetSize))
         Next
     End Sub
     Private Sub DrawMagnetAura(g As Graphics, r As RectangleF)
@@ -807,10 +807,10 @@ Public Class Form1
                 Dim tx = wispPos.X - fc.X
                 Dim ty = wispPos.Y - fc.Y
                 Dim dist = Math.Sqrt(tx * tx + ty * ty)
-                If dist > 0 AndAlso dist <= 55 Then
+                If dist > 0 AndAlso dist <= wispAttractRadius Then
                     Dim nx = CSng(tx / dist)
                     Dim ny = CSng(ty / dist)
-                    Dim strength = 1.0F - CSng(dist / 55)
+                    Dim strength = 1.0F - CSng(dist / wispAttractRadius)
                     Dim pull = wispAttractStrength * strength
                     f.X += nx * pull * delta
                     f.Y += ny * pull * delta
@@ -922,7 +922,7 @@ Public Class Form1
                     End If
                 Case TrapBehavior.Teleporting
                     If now >= t.NextPulse Then
-                        t.Bounds = RandomRect(28, 28)
+                        t.Bounds = RandomRect(trapSize, trapSize)
                         t.NextPulse = now.AddSeconds(2.5)
                     End If
             End Select
