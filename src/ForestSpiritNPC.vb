@@ -31,14 +31,14 @@ Public Class ForestSpiritNPC
 
     Private Sub PickNewDirection()
         ' Two components in [-1, 1) scaled to unit length. If both are zero, direction stays zero.
-        Dim angle = CSng((Form1.rand.NextDouble() * 2 - 1))
-        Dim other = CSng((Form1.rand.NextDouble() * 2 - 1))
-        Dim mag = Math.Sqrt(angle * angle + other * other)
+        Dim x = CSng(Form1.rand.NextDouble() * 2 - 1)
+        Dim y = CSng(Form1.rand.NextDouble() * 2 - 1)
+        Dim mag = Math.Sqrt(x * x + y * y)
         If mag > 0 Then
-            angle /= CSng(mag)
-            other /= CSng(mag)
+            x /= CSng(mag)
+            y /= CSng(mag)
         End If
-        direction = New PointF(angle, other)
+        direction = New PointF(x, y)
         ' Uses wall-clock time rather than delta; the next change comes 1 to 4 seconds later.
         changeDirTime = DateTime.Now.AddSeconds(Form1.rand.NextDouble() * 3 + 1)
     End Sub

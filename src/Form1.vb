@@ -96,9 +96,9 @@ Public Class Form1
         AddHandler gameTimer.Tick, AddressOf OnGameTick
         fpsTimer = New Timer With {.Interval = 1000}
         AddHandler fpsTimer.Tick, AddressOf OnFpsTick
-        AddHandler Me.KeyDown, AddressOf GameForm_KeyDown
-        AddHandler Me.KeyUp, AddressOf GameForm_KeyUp
-        AddHandler Me.Paint, AddressOf GameForm_Paint
+        AddHandler Me.KeyDown, AddressOf Form1_KeyDown
+        AddHandler Me.KeyUp, AddressOf Form1_KeyUp
+        AddHandler Me.Paint, AddressOf Form1_Paint
     End Sub
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         SpawnFragments(6)
@@ -199,8 +199,8 @@ Public Class Form1
     End Sub
     Private Sub UpdatePlayer(delta As Single)
         Dim spd = playerSpeed
-        Dim n = DateTime.Now
-        If n >= ghostUntil Then
+        Dim now = DateTime.Now
+        If now >= ghostUntil Then
             For Each beam In moonlightBeams
                 If beam.Active AndAlso player.IntersectsWith(beam.Bounds) Then
                     spd *= moonlightSlowMultiplier
@@ -209,8 +209,8 @@ Public Class Form1
                 End If
             Next
         End If
-        If n < slowUntil AndAlso n >= ghostUntil Then spd *= 0.45F
-        If n < boostUntil Then spd *= boostMultiplier
+        If now < slowUntil AndAlso now >= ghostUntil Then spd *= 0.45F
+        If now < boostUntil Then spd *= boostMultiplier
         velocity = New PointF(0, 0)
         If keysDown.Contains(Keys.Left) Or keysDown.Contains(Keys.A) Then velocity.X -= 1
         If keysDown.Contains(Keys.Right) Or keysDown.Contains(Keys.D) Then velocity.X += 1
@@ -391,7 +391,7 @@ Public Class Form1
             showDialogue = True
         End If
     End Sub
-    Private Sub GameForm_Paint(sender As Object, e As PaintEventArgs)
+    Private Sub Form1_Paint(sender As Object, e As PaintEventArgs)
         Dim now = DateTime.Now
         Dim g = e.Graphics
         g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
@@ -535,7 +535,7 @@ Public Class Form1
         g.FillEllipse(Brushes.Yellow, w.Bounds.X + 6, w.Bounds.Y + 6, eyeSize, eyeSize)
         g.FillEllipse(Brushes.Yellow, w.Bounds.X + w.Bounds.Width - 12, w.Bounds.Y + 6, eyeSize, eyeSize)
     End Sub
-    Private Sub GameForm_KeyDown(sender As Object, e As KeyEventArgs)
+    Private Sub Form1_KeyDown(sender As Object, e As KeyEventArgs)
         Select Case e.KeyCode
             Case Keys.Space
                 If showDialogue Then
@@ -555,7 +555,7 @@ Public Class Form1
                 keysDown.Add(e.KeyCode)
         End Select
     End Sub
-    Private Sub GameForm_KeyUp(sender As Object, e As KeyEventArgs)
+    Private Sub Form1_KeyUp(sender As Object, e As KeyEventArgs)
         If keysDown.Contains(e.KeyCode) Then keysDown.Remove(e.KeyCode)
     End Sub
     Private Sub DrawDialogueScreen(g As Graphics)
@@ -712,8 +712,8 @@ Public Class Form1
 
     End Sub
     Private Sub DrawFogZone(g As Graphics, f As FogZone)
-        Using fogBrush As New SolidBrush(Color.FromArgb(50, Color.LightGray))
-            g.FillEllipse(fogBrush, f.Bounds)
+        Using zoneBrush As New SolidBrush(Color.FromArgb(50, Color.LightGray))
+            g.FillEllipse(zoneBrush, f.Bounds)
         End Using
         g.DrawEllipse(Pens.Gray, Rectangle.Round(f.Bounds))
     End Sub

@@ -89,7 +89,7 @@ Friend Class GameHarness
     End Property
 
     Public Sub Press(key As Keys)
-        Invoke("GameForm_KeyDown", Form, New KeyEventArgs(key))
+        Invoke("Form1_KeyDown", Form, New KeyEventArgs(key))
     End Sub
 
     Public Sub Pump(milliseconds As Integer)
@@ -103,7 +103,7 @@ Friend Class GameHarness
     Public Function Paint() As Bitmap
         Dim canvas As New Bitmap(Form.ClientSize.Width, Form.ClientSize.Height)
         Using g = Graphics.FromImage(canvas)
-            Invoke("GameForm_Paint", Form, New PaintEventArgs(g, Form.ClientRectangle))
+            Invoke("Form1_Paint", Form, New PaintEventArgs(g, Form.ClientRectangle))
         End Using
         Return canvas
     End Function
