@@ -453,9 +453,9 @@ Public Class Form1
         Next
         DrawMagnetParticles(g)
         DrawPlayer(g, player)
-        g.DrawString($"Score: {score}  Level: {level}  Target: {targetScore}  " & $"Fragments On Map: {moonFragments.Count}  Total Collected: {totalFragmentsCollected}", uiFont, Brushes.White, 8, 8)
+        g.DrawString($"Score: {score}  Level: {level}  Target: {targetScore}  Fragments On Map: {moonFragments.Count}  Total Collected: {totalFragmentsCollected}", uiFont, Brushes.White, 8, 8)
         If achievement50FragmentsUnlocked Then g.DrawString("Achievements / Milestones: Collected 50 Fragments Total", uiFont, Brushes.Gold, 8, 48)
-        g.DrawString($"Slow: {If(now < slowUntil, "YES", "NO")}  " & $"Boost: {If(now < boostUntil, "YES", "NO")}  " & $"Freeze: {If(now < freezeUntil, "YES", "NO")}  " & $"Magnet: {If(now < magnetUntil, "YES", "NO")}  FPS: {currentFps} " & $"Ghost: {If(now < ghostUntil, "YES", "NO")}  ", uiFont, Brushes.White, 8, 28)
+        g.DrawString($"Slow: {If(now < slowUntil, "YES", "NO")}  Boost: {If(now < boostUntil, "YES", "NO")}  Freeze: {If(now < freezeUntil, "YES", "NO")}  Magnet: {If(now < magnetUntil, "YES", "NO")}  FPS: {currentFps} Ghost: {If(now < ghostUntil, "YES", "NO")}  ", uiFont, Brushes.White, 8, 28)
         If paused Then
             Dim txt = "PAUSED"
             Dim ms = g.MeasureString(txt, bigFont)
@@ -631,8 +631,7 @@ Public Class Form1
         For i = 1 To count
             Dim pb = RandomRect(100, 18)
             Dim pe = New PointF(Math.Max(0, Math.Min(ClientSize.Width - pb.Width, pb.X + rand.Next(-200, 200))), Math.Max(0, Math.Min(ClientSize.Height - pb.Height, pb.Y + rand.Next(-120, 120))))
-            Dim platform As MovingPlatform = New MovingPlatform With {.Bounds = pb, .StartPoint = New PointF(pb.X, pb.Y), .EndPoint = pe, .Speed = rand.Next(50, 120)}
-            movingPlatforms.Add(platform)
+            movingPlatforms.Add(New MovingPlatform With {.Bounds = pb, .StartPoint = New PointF(pb.X, pb.Y), .EndPoint = pe, .Speed = rand.Next(50, 120)})
         Next
     End Sub
     Private Sub UpdateMovingPlatforms(delta As Single)
